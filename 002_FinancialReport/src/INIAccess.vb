@@ -1,0 +1,91 @@
+Imports System.Data.SqlClient
+
+Module INIAccess
+    Public GI As New GlobalVariable
+    Public obj_DL As New DATAACCESS
+    Public IniDic As New Dictionary(Of String, String)
+    Public Versionno As String
+
+
+    ''' <summary>
+    ''' Appends to the file and creates it when missing. The file is opened and closed on every
+    ''' call.
+    ''' </summary>
+    Public Sub SaveLog(ByVal data As String, ByVal Filepath As String)
+        Dim filewrite As System.IO.StreamWriter
+        filewrite = New System.IO.StreamWriter(Filepath, True)
+        filewrite.WriteLine(data)
+        filewrite.Flush()
+        filewrite.Close()
+
+    End Sub
+    Public Function GetConnStr() As String
+        Dim Connstr As String
+
+        Try
+
+            ' A blank or all-space user name selects Windows integrated security. Otherwise a SQL
+            ' login with GI's user and password is used.
+            If Trim(Gi.UsrName) = "" Then
+                Connstr = "Data Source=" & GI.SerName & ";database=" & GI.Catlogue & ";Integrated Security=sspi"
+            Else
+                Connstr = "Data Source=" & GI.SerName & ";database=" & GI.Catlogue & ";UID=" & GI.UsrName & ";PWD=" & GI.Pwd
+            End If
+
+            Return Connstr
+
+        Catch ex As Exception
+            SaveLog(ex.Message, GI.ErrorFile)
+            Return ""
+        End Try
+
+    End Function
+
+    Public Function Get_INIData(ByVal IniFile As String) As Dictionary(Of String, String)
+
+        Dim obj_FI As System.IO.File
+        Dim objWREAD As System.IO.StreamReader
+        Dim line As String
+        Dim strArr() As String
+        Dim Key_Pair(
+        ) As String
+        Dim dic_ini As New Dictionary(Of String, String)
+        Try
+            If obj_FI.Exists(IniFile) = True Then
+                objWREAD = obj_FI.OpenText(IniFile)
+
+                Do Until objWREAD.EndOfStream
+                    line = objWREAD.ReadLine
+
+                    ' Only the text before the first "=" and the text after it are kept, so a
+                    ' value containing "=" is cut short. A line without "=" or a repeated key
+                    ' throws, and the empty catch then makes the function return Nothing.
+                    strArr = line.Split("=")
+
+
+                    dic_ini.Add(strArr(0), strArr(1))
+
+                Loop
+                objWREAD.Close()
+                Return dic_ini
+            Else
+                SaveLog(" configuration file not found ", GI.ErrorFile)
+
+            End If
+
+            Return Nothing
+        Catch ex As Exception
+
+        End Try
+    End Function
+
+    Public Sub GetVersion()
+        ' Last two digits of the year, a dot, then the month padded to two digits, so month 7 ends
+        ' in ".07".
+        versionno = Date.Now.Year.ToString().Substring(2, 2)
+        versionno = versionno & "." & Date.Now.Month.ToString("00")
+
+    End Sub
+
+
+End Module
