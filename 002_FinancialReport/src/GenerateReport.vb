@@ -236,7 +236,7 @@ Public Class GenerateReport
             ' Only a failure at this step closes Excel here. After other steps, the next run's
             ' CloseExcelWorkBook clears leftover instances.
             If ErrorOccuredAt = "Save Excel File" Then
-                exWB.Close(False)
+                exWB?.Close(False)
                 ReleaseComObject(exWB)
                 exApp.Quit()
                 ReleaseComObject(exApp)
