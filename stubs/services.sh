@@ -24,6 +24,8 @@ nohup dotnet "$root/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" 14330 "Serv
 echo $! > "$run/sqlserver.pid"
 nohup /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -u fr -P frpw -d /tmp/financialreport/ftp -w > "$run/ftp.log" 2>&1 &
 echo $! > "$run/ftp.pid"
-for port in 14330 2121; do
+nohup mono "$root/stubs/DocAttachService/bin/Debug/net48/DocAttachService.exe" http://localhost:8733/DocAttach "$root/stubs/DocAttachService/config.txt" > "$run/docattach.log" 2>&1 &
+echo $! > "$run/docattach.pid"
+for port in 14330 2121 8733; do
   for i in $(seq 60); do (echo > /dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 0.5; done
 done

@@ -1,0 +1,41 @@
+' Job 4: a failed run is recorded in the database and the log file, and its transaction is rolled back.
+Public Class FailureTests
+    ''' <summary>
+    ''' Only the status -1 stands, stage 1 and 2 being rolled back; the error row tells where.
+    ''' </summary>
+    Private Sub AssertRecorded(ByVal Folder As String, ByVal OU As Integer, ByVal OccuredAt As String)
+        Assert.All(Fixture.Statuses(OU), Sub(Row) Assert.Equal(-1, CInt(Row("st_stage"))))
+        Assert.NotEmpty(Fixture.Statuses(OU))
+        Assert.Contains(OccuredAt, Fixture.Query("SELECT err_occured_at FROM dtpkg_error_log WHERE err_ou = @p0", OU).Select().Select(Function(Row) Row(0).ToString))
+        Assert.Contains(OccuredAt, File.ReadAllText(Folder & "error.log"))
+    End Sub
+
+    <Fact>
+    Public Sub MissingTemplate()
+        Dim Folder = Fixture.NewFolder()
+        Dim OU = Fixture.NewPackage("PKG", "MONTHLY", "127.0.0.1:2121/FTP", "frpw", "ftp")
+        Fixture.Run(Folder, OU, "PKG", "MONTHLY", WithTemplate:=False)
+
+        AssertRecorded(Folder, OU, "Open template report")
+    End Sub
+
+    <Fact>
+    Public Sub FailedFtpValidationKeepsTheWorkbookUnderATimestampedName()
+        Dim Folder = Fixture.NewFolder()
+        Dim OU = Fixture.NewPackage("PKG", "MONTHLY", "127.0.0.1:2121/FTP", "wrong", "ftp")
+        Fixture.Run(Folder, OU, "PKG", "MONTHLY")
+
+        AssertRecorded(Folder, OU, "FTP Validate")
+        Assert.Equal({"Pkg_" & OU & "_"}, Directory.GetFiles(Folder & "out").Select(Function(Name) Path.GetFileName(Name).Substring(0, Len("Pkg_" & OU & "_"))))
+        Assert.EndsWith(".xlsx", Directory.GetFiles(Folder & "out")(0))
+    End Sub
+
+    <Fact>
+    Public Sub FailedUploadToAShare()
+        Dim Folder = Fixture.NewFolder()
+        Dim OU = Fixture.NewPackage("PKG", "MONTHLY", "localhost" & Folder.Replace("/", "\") & "nosuchshare", "", Nothing)
+        Fixture.Run(Folder, OU, "PKG", "MONTHLY")
+
+        AssertRecorded(Folder, OU, "FTP Upload")
+    End Sub
+End Class
