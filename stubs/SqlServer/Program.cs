@@ -76,14 +76,14 @@ class Session(Stream stream, string mariaDb)
         var data = output.ToArray();
         output.SetLength(0);
         byte id = 1;
-        for (int at = 0; at < data.Length || at == 0;)
+        int at = 0;
+        do
         {
             int n = Math.Min(4088, data.Length - at);
             stream.Write([0x04, (byte)(at + n == data.Length ? 1 : 0), (byte)((n + 8) >> 8), (byte)(n + 8), 0, 0, id++, 0]);
             stream.Write(data, at, n);
             at += n;
-            if (n == 0) break;
-        }
+        } while (at < data.Length);
     }
 
     static int Headers(byte[] m) => BitConverter.ToInt32(m, 0);
@@ -156,20 +156,15 @@ class Session(Stream stream, string mariaDb)
         switch (type)
         {
             case 0x26:
-            {
-                p++;
-                int length = m[p++];
-                object v = length switch { 0 => null, 1 => (object)m[p], 2 => BitConverter.ToInt16(m, p), 4 => BitConverter.ToInt32(m, p), _ => BitConverter.ToInt64(m, p) };
-                p += length;
-                return v;
-            }
             case 0x6F:
             {
                 p++;
                 int length = m[p++];
-                object v = length == 0 ? null : Epoch.AddDays(BitConverter.ToInt32(m, p)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(m, p + 4) / 0.3));
                 p += length;
-                return v;
+                int at = p - length;
+                if (length == 0) return null;
+                if (type == 0x6F) return Epoch.AddDays(BitConverter.ToInt32(m, at)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(m, at + 4) / 0.3));
+                return length switch { 1 => (object)m[at], 2 => BitConverter.ToInt16(m, at), 4 => BitConverter.ToInt32(m, at), _ => BitConverter.ToInt64(m, at) };
             }
             case 0xE7:
             {
