@@ -4,8 +4,9 @@ Public Class FailureTests
     ''' Only the status -1 stands, stage 1 and 2 being rolled back; the error row tells where.
     ''' </summary>
     Private Sub AssertRecorded(ByVal Folder As String, ByVal OU As Integer, ByVal OccuredAt As String)
-        Assert.All(Fixture.Statuses(OU), Sub(Row) Assert.Equal(-1, CInt(Row("st_stage"))))
-        Assert.NotEmpty(Fixture.Statuses(OU))
+        Dim Status = Fixture.Statuses(OU)
+        Assert.NotEmpty(Status)
+        Assert.All(Status, Sub(Row) Assert.Equal(-1, CInt(Row("st_stage"))))
         Assert.Contains(OccuredAt, Fixture.Query("SELECT err_occured_at FROM dtpkg_error_log WHERE err_ou = @p0", OU).Select().Select(Function(Row) Row(0).ToString))
         Assert.Contains(OccuredAt, File.ReadAllText(Folder & "error.log"))
     End Sub
@@ -26,8 +27,7 @@ Public Class FailureTests
         Fixture.Run(Folder, OU, "PKG", "MONTHLY")
 
         AssertRecorded(Folder, OU, "FTP Validate")
-        Assert.Equal({"Pkg_" & OU & "_"}, Directory.GetFiles(Folder & "out").Select(Function(Name) Path.GetFileName(Name).Substring(0, Len("Pkg_" & OU & "_"))))
-        Assert.EndsWith(".xlsx", Directory.GetFiles(Folder & "out")(0))
+        Assert.Collection(Directory.GetFiles(Folder & "out"), Sub(Name) Assert.Matches("/Pkg_" & OU & "_\d+\.xlsx$", Name))
     End Sub
 
     <Fact>

@@ -19,8 +19,8 @@ Public Class JobTests
     <Fact>
     Public Sub AccrualPackageIsNamedAfterItsIdAndRecordedWithTypeAndCode()
         Dim Folder = Fixture.NewFolder()
-        Dim OU = Fixture.NewPackage("ACC" & Guid.NewGuid().ToString("N").Substring(0, 8), "ACCRUAL", "127.0.0.1:2121/FTP", "frpw", "ftp")
-        Dim PackageId = Fixture.Query("SELECT sch_pkg_id FROM dtpkg_sch_hdr WHERE sch_ou = @p0", OU).Rows(0)(0).ToString
+        Dim PackageId = "ACC" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim OU = Fixture.NewPackage(PackageId, "ACCRUAL", "127.0.0.1:2121/FTP", "frpw", "ftp")
         Fixture.Run(Folder, OU, PackageId, "ACCRUAL")
 
         Dim Status = Fixture.Statuses(OU)

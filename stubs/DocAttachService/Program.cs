@@ -19,7 +19,7 @@ class DocAttachService : Docattach_latestSrv
     {
         var query = request.Int_docath_get_configservice__hseg_In;
         var row = File.ReadLines(dataFile).Select(line => line.Split('|'))
-            .FirstOrDefault(f => f.Length == 8 && f[0] == query.Ctxt_docath_component && f[1] == query.Servertype) ?? new string[8].Select(_ => "").ToArray();
+            .FirstOrDefault(f => f.Length == 8 && f[0] == query.Ctxt_docath_component && f[1] == query.Servertype) ?? Enumerable.Repeat("", 8).ToArray();
         return new GetInt_docath_get_configserviceResponse
         {
             Int_docath_get_configservice__hseg_Out = new Int_docath_get_configservice__hseg_Out
