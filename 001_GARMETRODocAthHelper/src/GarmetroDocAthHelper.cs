@@ -258,7 +258,7 @@ namespace GARMETRO.DocAth.Helper
 
                 getConfigRes = docAttachClient.GetInt_docath_get_configservice(getConfigReq);
                 // If Overwrite option is present in Config then get the value from config, if not present use parameter specified if any
-                if (getConfigRes.Int_docath_get_configservice__hseg_Out.Actioniffileexist.Trim().ToUpper() != "US" || String.IsNullOrEmpty(_ActionIfFileExists))
+                if ((!String.IsNullOrWhiteSpace(getConfigRes.Int_docath_get_configservice__hseg_Out.Actioniffileexist) && getConfigRes.Int_docath_get_configservice__hseg_Out.Actioniffileexist.Trim().ToUpper() != "US") || String.IsNullOrEmpty(_ActionIfFileExists))
                 {
                     _ActionIfFileExists = getConfigRes.Int_docath_get_configservice__hseg_Out.Actioniffileexist;
                 }
@@ -444,7 +444,10 @@ namespace GARMETRO.DocAth.Helper
                     {
                         String validation = "";
 
-                        if (impersonateValidUser(UserName.Substring(0, UserName.IndexOf(@"\")), UserName.Substring(UserName.IndexOf(@"\") + 1, UserName.Length - UserName.IndexOf(@"\") - 1), Password))
+                        // A name without a domain part is passed with no domain; an empty one stays null
+                        // and the logon refuses it.
+                        int domainEnd = UserName == null ? -1 : UserName.IndexOf(@"\");
+                        if (impersonateValidUser(domainEnd < 0 ? null : UserName.Substring(0, domainEnd), UserName?.Substring(domainEnd + 1), Password))
                         {
                             try
                             {

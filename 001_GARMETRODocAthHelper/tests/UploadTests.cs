@@ -46,6 +46,10 @@ public class UploadTests
         Assert.True(Helper("DOCS", content: "two").UploadDocument());
         Assert.Equal("two", File.ReadAllText(Share + name));
         Assert.Equal("nobody", Shell("stat", "-c %U " + Share + name));
+
+        // An account named without a domain part logs on as it is.
+        Assert.True(Helper("DOCS_PLAIN", content: "three").UploadDocument());
+        Assert.Equal("three", File.ReadAllText(Share + name));
     }
 
     [Fact]
@@ -69,6 +73,7 @@ public class UploadTests
     [InlineData("DOCS_AP", "re", "ap")]
     [InlineData("DOCS_US", "re", "re")]
     [InlineData("DOCS_US", null, "US")]
+    [InlineData("DOCS_NONE", "ov", "ov")]
     public void ConfigOptionWinsUnlessUsAndTheCallerGaveOne(string component, string callers, string expected)
     {
         var helper = Helper(component, callers);
@@ -108,6 +113,7 @@ public class UploadTests
         Assert.False(other.UploadDocument());
 
         Assert.Equal("User has no rights to perform the operation.", Assert.Throws<Exception>(() => Helper("DOCS_NOUSER").UploadDocument()).Message);
+        Assert.Equal("User has no rights to perform the operation.", Assert.Throws<Exception>(() => Helper("DOCS_NOACCOUNT").UploadDocument()).Message);
 
         var missing = Helper("DOCS");
         missing.FileName = "missing.txt";

@@ -113,10 +113,12 @@ Public Class GenerateReport
             If Update(1, PI.OUInstance, PI.PackageId, PI.RunNumber, PI.ReportType, PI.ReportCode, "null") = True Then
                 tblPackageDetails = obj_DL.GetOutSPdetails(GI.Connstr, PI.OUInstance, PI.RunNumber, PI.PackageId)
                 If tblPackageDetails.Rows.Count > 0 Then
-                    ' ReportGeneration always returns True and only logs its failures, so a failed
-                    ' sheet does not set IsError.
+                    ' A failed sheet fails the run at the step that ReportGeneration left in
+                    ' ErrorOccuredAt, before anything is uploaded.
                     For Stp = 0 To tblPackageDetails.Rows.Count - 1
-                        ReportGeneration(tblPackageDetails.Rows(Stp).Item("qk_rpt_output_sp").ToString, PI.OUInstance, tblPackageDetails.Rows(Stp).Item("sch_rpt_code").ToString, tblPackageDetails.Rows(Stp).Item("sch_due_date"), PI.PackageId, tblPackageDetails.Rows(Stp).Item("sch_rpt_type").ToString, tblPackageDetails.Rows(Stp).Item("sch_sheet_code").ToString, PI.RunNumber, GI.getVersionNo)
+                        If ReportGeneration(tblPackageDetails.Rows(Stp).Item("qk_rpt_output_sp").ToString, PI.OUInstance, tblPackageDetails.Rows(Stp).Item("sch_rpt_code").ToString, tblPackageDetails.Rows(Stp).Item("sch_due_date"), PI.PackageId, tblPackageDetails.Rows(Stp).Item("sch_rpt_type").ToString, tblPackageDetails.Rows(Stp).Item("sch_sheet_code").ToString, PI.RunNumber, GI.getVersionNo) = False Then
+                            Throw New Exception("Report generation failed for sheet " & tblPackageDetails.Rows(Stp).Item("sch_sheet_code").ToString)
+                        End If
                     Next
                 End If
             End If
@@ -145,7 +147,7 @@ Public Class GenerateReport
             exWB.CheckCompatibility = CheckCompat
             exWB.Close(False)
             If exApp.Workbooks.Count > 0 Then
-                exWB.Close(False)
+                exApp.Workbooks.Close()
                 exApp.Quit()
             End If
             ' Releases every reference so the Excel process can exit. CloseExcelWorkBook then
@@ -189,7 +191,7 @@ Public Class GenerateReport
             End If
             tblTemp.Clear()
 
-            If PI.FTPPath.Contains("FTP") Then
+            If PI.FTPPath.StartsWith("ftp://") Then
                 If PI.FTPPath.Length > 0 Then
                     ' Listing the directory checks the path and credentials before the upload.
                     If FTPValidate(PI.FTPPath, PI.FtpUser, PI.FtpPwd, PI.OUInstance, PI.PackageId, PI.RunNumber) = False Then
@@ -273,8 +275,7 @@ Public Class GenerateReport
     End Sub
     ''' <summary>
     ''' Copies the RepCode sheet before "End" and renames the copy to SheetCode. Both sheets must
-    ''' exist and SheetCode must be a new sheet name. Always returns True because failures are only
-    ''' logged.
+    ''' exist and SheetCode must be a new sheet name. A failure is logged and returns False.
     ''' </summary>
     Friend Function ReportGeneration(ByVal Spname As String, ByVal RefOu As Integer, ByVal RepCode As String, ByVal Duedate As Date, _
                               ByVal RefID As String, ByVal RepType As String, ByVal SheetCode As String, ByVal Run_number As String, ByVal tVersionNo As String) As Boolean
@@ -310,12 +311,14 @@ Public Class GenerateReport
 
                 Catch ex As Exception
                     Errorlog(ex.ToString, "Macro Execution")
+                    Return False
                 End Try
             End If
             BARst = Nothing
 
         Catch ex As Exception
             Errorlog(ex.ToString, "Report Generation")
+            Return False
         End Try
         Return True
     End Function
@@ -473,6 +476,7 @@ Public Class GenerateReport
             SQLCmd.ExecuteNonQuery()
             strcon.Close()
         Catch Exp As Exception
+            If strcon IsNot Nothing Then strcon.Close()
             SaveLog(Exp.Message, GI.ErrorFile)
         End Try
 

@@ -57,10 +57,10 @@ Module INIAccess
                 Do Until objWREAD.EndOfStream
                     line = objWREAD.ReadLine
 
-                    ' Only the text before the first "=" and the text after it are kept, so a
-                    ' value containing "=" is cut short. A line without "=" or a repeated key
-                    ' throws, and the empty catch then makes the function return Nothing.
-                    strArr = line.Split("=")
+                    ' The key ends at the first "=" and the value keeps any later "=". A line
+                    ' without "=" or a repeated key throws, and the catch logs it and returns
+                    ' Nothing.
+                    strArr = line.Split(New Char() {"="c}, 2)
 
 
                     dic_ini.Add(strArr(0), strArr(1))
@@ -75,7 +75,8 @@ Module INIAccess
 
             Return Nothing
         Catch ex As Exception
-
+            If objWREAD IsNot Nothing Then objWREAD.Close()
+            SaveLog(ex.Message & " (" & IniFile & ")", GI.ErrorFile)
         End Try
     End Function
 

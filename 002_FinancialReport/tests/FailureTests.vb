@@ -31,6 +31,19 @@ Public Class FailureTests
     End Sub
 
     <Fact>
+    Public Sub FailedSheetIsNotUploaded()
+        Dim Folder = Fixture.NewFolder()
+        Dim OU = Fixture.NewPackage("PKG", "MONTHLY", "127.0.0.1:2121/FTP", "frpw", "ftp")
+        ' The template has no sheet T_QX to copy.
+        Fixture.Query("INSERT IGNORE INTO dtpkg_qk_code_mst VALUES ('T_QX', 't_out_rows')")
+        Fixture.Query("INSERT INTO dtpkg_sch_dtl VALUES (@p0, 'PKG', '1', 'T_QX', 'QX_Dec', '2026-12-31', 'MONTHLY')", OU)
+        Fixture.Run(Folder, OU, "PKG", "MONTHLY")
+
+        AssertRecorded(Folder, OU, "Reading XML Data")
+        Assert.False(File.Exists(Fixture.FtpFolder & "Pkg_" & OU & ".xlsx"))
+    End Sub
+
+    <Fact>
     Public Sub FailedUploadToAShare()
         Dim Folder = Fixture.NewFolder()
         Dim OU = Fixture.NewPackage("PKG", "MONTHLY", "localhost" & Folder.Replace("/", "\") & "nosuchshare", "", Nothing)

@@ -13,6 +13,10 @@ Public Class SettingsTests
         GI.ErrorFile = Folder & "error.log"
         Program.Main({"1", "P", "1", "MONTHLY", "R", "2026-12-01", Folder & "missing.ini"})
         Assert.Contains("configuration file not found", File.ReadAllText(Folder & "error.log"))
+
+        File.WriteAllText(Folder & "b.ini", "SerName=db1" & vbLf & vbLf)
+        Assert.Null(INIAccess.Get_INIData(Folder & "b.ini"))
+        Assert.Contains(Folder & "b.ini", File.ReadAllText(Folder & "error.log"))
     End Sub
 
     <Fact>

@@ -35,6 +35,7 @@ namespace Microsoft.Office.Interop.Excel
         internal readonly List<Workbook> Opened = new List<Workbook>();
         internal Workbooks(Application application) { this.application = application; }
         public int Count => Opened.Count;
+        public void Close() => Opened.Clear();
 
         // The sheet names come from the workbook part of the file (an Office Open XML package).
         public Workbook Open(string Filename)

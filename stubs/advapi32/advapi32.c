@@ -1,14 +1,14 @@
 /* Plain sign-in stand-in for the Windows logon calls (advapi32 LogonUserA, DuplicateToken,
  * RevertToSelf; kernel32 CloseHandle), built into libadvapi32.so. LogonUserA gives the uid of the
  * named local account as its token (domain and password are not checked) and fails for an
- * unknown one; Mono's WindowsIdentity then impersonates that uid. */
+ * unknown or missing one; Mono's WindowsIdentity then impersonates that uid. */
 #include <pwd.h>
 #include <stdint.h>
 #include <unistd.h>
 
 int LogonUserA(const char *user, const char *domain, const char *password, int type, int provider, intptr_t *token)
 {
-    struct passwd *account = getpwnam(user);
+    struct passwd *account = user == NULL ? NULL : getpwnam(user);
     if (account == NULL)
         return 0;
     *token = account->pw_uid;
