@@ -26,7 +26,7 @@ namespace Microsoft.Office.Interop.Excel
             return null;
         }
 
-        public void Quit() => Workbooks.Opened.Clear();
+        public void Quit() => Workbooks.Close();
     }
 
     public class Workbooks

@@ -40,7 +40,7 @@ class Session(Stream stream, string mariaDb)
                 {
                     case 0x12: PreLogin(); break;
                     case 0x10: Login(message); break;
-                    case 0x01: Execute(Encoding.Unicode.GetString(message, Headers(message), message.Length - Headers(message)), [], 0xFD); Done(0xFD, 0, 0); break;
+                    case 0x01: Execute(Encoding.Unicode.GetString(message[Headers(message)..]), [], 0xFD); Done(0xFD, 0, 0); break;
                     case 0x03: Rpc(message); break;
                     case 0x0E: TransactionRequest(message); break;
                     default: continue;
