@@ -47,15 +47,15 @@ Public Class GenerateReport
                 ' ACCRUAL names the file after the package id. Other types take the first column
                 ' of the first row from Getfilename, and an empty result throws here.
                 PI.ExcelName = PI.PackageId
-                PI.RepFileName = GI.OutPutGenPath & "" & PI.ExcelName & ".xlsx"
-                PI.RepTempFileName = GI.OutPutGenPath & "" & PI.ExcelName & ".xlsm"
+                PI.RepFileName = GI.OutPutGenPath & PI.ExcelName & ".xlsx"
+                PI.RepTempFileName = GI.OutPutGenPath & PI.ExcelName & ".xlsm"
             Else
                 tblPackageDetails = obj_DL.Getfilename(GI.Connstr, PI.OUInstance, PI.SchDate)
 
                 PI.ExcelName = tblPackageDetails.Rows(0).Item(0).ToString
                 tblPackageDetails.Clear()
-                PI.RepFileName = GI.OutPutGenPath & "" & PI.ExcelName & ".xlsx"
-                PI.RepTempFileName = GI.OutPutGenPath & "" & PI.ExcelName & ".xlsm"
+                PI.RepFileName = GI.OutPutGenPath & PI.ExcelName & ".xlsx"
+                PI.RepTempFileName = GI.OutPutGenPath & PI.ExcelName & ".xlsm"
             End If
 
             ErrorOccuredAt = "Open New Excel Work Book"
@@ -63,7 +63,7 @@ Public Class GenerateReport
             ' An earlier report of the same name is kept under a timestamped name instead of being
             ' overwritten.
             If System.IO.File.Exists(PI.RepFileName) Then
-                System.IO.File.Move(PI.RepFileName, GI.OutPutGenPath & "" & PI.ExcelName & "_" & Format(Now(), "yyMMddHHmmsss") & ".xlsx")
+                System.IO.File.Move(PI.RepFileName, GI.OutPutGenPath & PI.ExcelName & "_" & Format(Now(), "yyMMddHHmmsss") & ".xlsx")
                 If System.IO.File.Exists(PI.RepFileName) Then
                     System.IO.File.Delete(PI.RepFileName)
                 End If
@@ -106,8 +106,8 @@ Public Class GenerateReport
             exWB.Application.DefaultSaveFormat = Microsoft.Office.Interop.Excel.XlFileFormat.xlExcel8
             exWB.CheckCompatibility = False
             exWB.Application.DisplayAlerts = False
-            ' 52 is the macro-enabled .xlsx format, which keeps the macros that Run calls below.
-            exWB.SaveAs(PI.RepTempFileName, 52)
+            ' The macro-enabled format keeps the macros that Run calls below.
+            exWB.SaveAs(PI.RepTempFileName, Microsoft.Office.Interop.Excel.XlFileFormat.xlOpenXMLWorkbookMacroEnabled)
 
             'to update column
             If Update(1, PI.OUInstance, PI.PackageId, PI.RunNumber, PI.ReportType, PI.ReportCode, "null") = True Then
@@ -130,7 +130,6 @@ Public Class GenerateReport
             ErrorOccuredAt = "Hide excel template sheet"
 
             Dim sSQL As String = "SELECT qk_rpt_code FROM dtpkg_qk_code_mst"
-            Rst = New ADODB.Recordset
             Rst = AdoConn.Execute(sSQL)
             ' The macro receives every report code and the current error flag.
             exApp.Run("HideTemplate", Rst, IsError)
@@ -138,9 +137,8 @@ Public Class GenerateReport
 
             ErrorOccuredAt = "Save Excel File - 2"
 
-            ' 51 is the macro-free .xlsx format. The later Save writes to this .xlsx, not to the
-            ' .xlsm.
-            exWB.SaveAs(PI.RepFileName, 51)
+            ' The later Save writes to this macro-free .xlsx, not to the .xlsm.
+            exWB.SaveAs(PI.RepFileName, Microsoft.Office.Interop.Excel.XlFileFormat.xlOpenXMLWorkbook)
             exWB.Save()
             exWB.Application.DefaultSaveFormat = SaveExcelFormat
             exWB.Application.DisplayAlerts = DisplayAlert
@@ -222,7 +220,7 @@ Public Class GenerateReport
             ' On error the finished workbook survives only under a timestamped name. The .xlsm is
             ' deleted in every case.
             If IsError And System.IO.File.Exists(PI.RepFileName) Then
-                System.IO.File.Copy(PI.RepFileName, GI.OutPutGenPath & "" & PI.ExcelName & "_" & Format(Now(), "yyMMddHHmmsss") & ".xlsx")
+                System.IO.File.Copy(PI.RepFileName, GI.OutPutGenPath & PI.ExcelName & "_" & Format(Now(), "yyMMddHHmmsss") & ".xlsx")
                 If System.IO.File.Exists(PI.RepFileName) Then
                     System.IO.File.Delete(PI.RepFileName)
                 End If
@@ -234,7 +232,7 @@ Public Class GenerateReport
 
         Catch ex As Exception
             IsError = True
-            Errorlog(ex.Message.ToString, ErrorOccuredAt, PI.OUInstance, PI.PackageId, PI.RunNumber, PI.ReportType, PI.ReportCode)
+            Errorlog(ex.Message, ErrorOccuredAt, PI.OUInstance, PI.PackageId, PI.RunNumber, PI.ReportType, PI.ReportCode)
             ' Only a failure at this step closes Excel here. After other steps, the next run's
             ' CloseExcelWorkBook clears leftover instances.
             If ErrorOccuredAt = "Save Excel File" Then
@@ -256,7 +254,7 @@ Public Class GenerateReport
                 AdoConn.RollbackTrans()
             End If
             If System.IO.File.Exists(PI.RepFileName) Then
-                System.IO.File.Move(PI.RepFileName, GI.OutPutGenPath & "" & PI.ExcelName & "_" & Format(Now(), "yyMMddHHmmsss") & ".xlsx")
+                System.IO.File.Move(PI.RepFileName, GI.OutPutGenPath & PI.ExcelName & "_" & Format(Now(), "yyMMddHHmmsss") & ".xlsx")
                 If System.IO.File.Exists(PI.RepFileName) Then
                     System.IO.File.Delete(PI.RepFileName)
                 End If
@@ -299,7 +297,6 @@ Public Class GenerateReport
             ' number, report type. All are sent as text.
             mStrExecuteQry = "Exec " & Spname & " ?, ?, ?, ?, ?, ?"
 
-            BARst = New ADODB.Recordset
             BARst = NewAdoCommand(mStrExecuteQry, RefID, Format(Duedate, "yyyy-MM-dd"), RepCode, SheetCode, Run_number, RepType).Execute(RecordsAffected)
             ' An empty result leaves the copied sheet unfilled and skips the macro.
             If BARst.EOF = False Then
@@ -339,7 +336,7 @@ Public Class GenerateReport
             sheetName = ReportNode.Attributes.Item(0).Value
 
             MulInfoNode = xmlDom.SelectSingleNode("/Template/Report[@Name='" & Rpt_name & "'] /Column")
-            MulstartRow = MulInfoNode.Attributes.Item(0).Value.ToString
+            MulstartRow = MulInfoNode.Attributes.Item(0).Value
         Catch ex As Exception
             Errorlog(ex.ToString, "Reading Xml")
         End Try
@@ -512,7 +509,7 @@ Public Class GenerateReport
     Private Sub CloseExcelWorkBook()
         Dim myProcess As Process
         For Each myProcess In Process.GetProcessesByName("EXCEL")
-            If myProcess.MainWindowTitle.ToString() = "" Then
+            If myProcess.MainWindowTitle = "" Then
                 myProcess.Kill()
             End If
         Next

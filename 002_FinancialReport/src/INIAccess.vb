@@ -43,16 +43,13 @@ Module INIAccess
 
     Public Function Get_INIData(ByVal IniFile As String) As Dictionary(Of String, String)
 
-        Dim obj_FI As System.IO.File
         Dim objWREAD As System.IO.StreamReader
         Dim line As String
         Dim strArr() As String
-        Dim Key_Pair(
-        ) As String
         Dim dic_ini As New Dictionary(Of String, String)
         Try
-            If obj_FI.Exists(IniFile) = True Then
-                objWREAD = obj_FI.OpenText(IniFile)
+            If System.IO.File.Exists(IniFile) = True Then
+                objWREAD = System.IO.File.OpenText(IniFile)
 
                 Do Until objWREAD.EndOfStream
                     line = objWREAD.ReadLine
