@@ -61,7 +61,7 @@ namespace GARMETRO.DocAth.Helper
             private string _Upload_pwd;
             private string _Upload_UserName;
 
-           System.Security.Principal.WindowsImpersonationContext impersonationContext;
+           WindowsImpersonationContext impersonationContext;
 
         #endregion
 
@@ -78,7 +78,7 @@ namespace GARMETRO.DocAth.Helper
         int dwLogonProvider,
         ref IntPtr phToken);
 
-        //DupliucateToken
+        //Duplicate Token
         [DllImport("advapi32.dll", CharSet = CharSet.Auto, SetLastError = true)]
         public static extern int DuplicateToken(
             IntPtr hToken,
@@ -415,7 +415,7 @@ namespace GARMETRO.DocAth.Helper
 
         #endregion
 
-        private bool DocNetworkShare(String UserName, String Password, String SrcPath, String SrcFileName, String DestPath, String DestFileName, String OverwriteOptions, FileTransferType TansType)
+        private bool DocNetworkShare(String UserName, String Password, String SrcPath, String SrcFileName, String DestPath, String DestFileName, String OverwriteOptions, FileTransferType TransferType)
         {
             bool result = false;
             bool iscreatesub = false;//to create sub folder if not available in the destination path.
@@ -430,7 +430,7 @@ namespace GARMETRO.DocAth.Helper
                 SrcPath = Path.Combine(SrcPath, SrcFileName);
 
                 //If UPLOAD
-                if (TansType == FileTransferType.Upload)
+                if (TransferType == FileTransferType.Upload)
                 {
                     //Source path should not be a network shared path                    
                     if (!IsFilePathValid(SrcPath))
