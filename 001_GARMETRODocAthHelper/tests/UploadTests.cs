@@ -4,7 +4,7 @@ using System.IO;
 using GARMETRO.DocAth.Helper;
 using Xunit;
 
-// Jobs 6 to 9, through the helper as the example uses it, against the document-attachment service
+// Uploads through the helper as the example uses it, against the document-attachment service
 // stand-in that stubs/services.sh starts, with its data file stubs/DocAttachService/config.txt.
 // Its components upload as "nobody" to \\tmp\docath\share\in, that is /tmp/docath/share/in here.
 public class UploadTests

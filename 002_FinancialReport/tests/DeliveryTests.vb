@@ -1,5 +1,5 @@
-' Jobs 1 to 3: a package generated and delivered, through the program's start.
-Public Class JobTests
+' A package generated and delivered, through the program's start.
+Public Class DeliveryTests
     <Fact>
     Public Sub NonAccrualPackageIsGeneratedAndSentByFtp()
         Dim Folder = Fixture.NewFolder()

@@ -1,4 +1,4 @@
-' Job 4: a failed run is recorded in the database and the log file, and its transaction is rolled back.
+' A failed run is recorded in the database and the log file, and its transaction is rolled back.
 Public Class FailureTests
     ''' <summary>
     ''' Only the status -1 stands, stage 1 and 2 being rolled back; the error row tells where.

@@ -1,4 +1,4 @@
-' Job 5: the settings file, the connection strings and the version passed to the macro.
+' The settings file, the connection strings and the version passed to the macro.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class SettingsTests
